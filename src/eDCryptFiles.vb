@@ -9,6 +9,7 @@ Friend Class eDCryptFiles
 
 #Region "Declarations"
     Private _openHandle As IntPtr = IntPtr.Zero
+    Private _openStream As FileStream
 
     Private Enum FileAccess
         GENERIC_READ = &H80000000
@@ -70,15 +71,16 @@ Friend Class eDCryptFiles
         ' Zero and -1 both mean no open handle; resetting to zero makes a repeated Dispose close
         ' nothing.
         If Not _openHandle.Equals(IntPtr.Zero) AndAlso Not CType(_openHandle, Integer) = INVALID_HANDLE_VALUE Then
-            CloseHandle(_openHandle)
+            _openStream.Dispose()
             _openHandle = IntPtr.Zero
         End If
     End Sub
 
     Friend Function OpenFileForSecureOverwrite(ByVal path As String) As FileStream
-        ' Only one handle is tracked, so any earlier handle is closed before the field is reused.
+        ' Only one handle is tracked, so any earlier handle is closed before the field is reused,
+        ' through its stream, which first writes out what it holds.
         If Not _openHandle.Equals(IntPtr.Zero) AndAlso Not CType(_openHandle, Integer) = INVALID_HANDLE_VALUE Then
-            CloseHandle(_openHandle)
+            _openStream.Dispose()
             _openHandle = IntPtr.Zero
         End If
         ' Write-through sends each write to the disk instead of leaving it in the cache. Read and
@@ -90,7 +92,9 @@ Friend Class eDCryptFiles
         ' CreateFile returns -1 on failure, for example when the file does not exist, because
         ' OPEN_EXISTING never creates one; the caller then gets Nothing.
         If CType(_openHandle, Integer) = INVALID_HANDLE_VALUE Then Return Nothing
-        Return New FileStream(_openHandle, System.IO.FileAccess.ReadWrite)
+        ' The stream owns the handle, so it is closed once, by whichever disposes the stream first.
+        _openStream = New FileStream(_openHandle, System.IO.FileAccess.ReadWrite)
+        Return _openStream
     End Function
 
 End Class

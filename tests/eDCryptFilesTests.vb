@@ -31,7 +31,31 @@ Public Class eDCryptFilesTests
         Dim stream = files.OpenFileForSecureOverwrite(_path)
         GC.SuppressFinalize(stream)
         files.Dispose()
-        Assert.Throws(Of IOException)(Function() stream.Length)
+        Assert.Throws(Of ObjectDisposedException)(Function() stream.Length)
         files.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub DisposeLeavesALaterHandleOpen()
+        Dim files As New eDCrypt.eDCryptFiles()
+        files.OpenFileForSecureOverwrite(_path).Dispose()
+        Using stream = File.OpenWrite(_path)
+            files.Dispose()
+            stream.WriteByte(1)
+        End Using
+        Assert.Equal(New Byte() {1}, File.ReadAllBytes(_path))
+    End Sub
+
+    <Fact>
+    Public Sub NextOpenFlushesTheEarlierStreamToItsOwnFile()
+        Dim other = Path.GetTempFileName()
+        File.WriteAllBytes(_path, New Byte() {1, 2})
+        Using files As New eDCrypt.eDCryptFiles(), first = files.OpenFileForSecureOverwrite(_path)
+            first.WriteByte(0)
+            files.OpenFileForSecureOverwrite(other).Dispose()
+        End Using
+        Assert.Equal(New Byte() {0, 2}, File.ReadAllBytes(_path))
+        Assert.Empty(File.ReadAllBytes(other))
+        File.Delete(other)
     End Sub
 End Class
