@@ -1,4 +1,4 @@
-/* Stand-in for Kernel32.dll outside Windows: CreateFile and CloseHandle, handed on to Mono's own
+/* Stand-in for Kernel32.dll outside Windows: CreateFile, handed on to Mono's own
    file layer (System.IO.MonoIO) so that FileStream accepts the handle. Loaded by a running mono. */
 #include <fcntl.h>
 #include <stdint.h>
@@ -31,11 +31,4 @@ intptr_t CreateFile(const char *name, uint32_t access, int32_t share, int32_t se
         close(synced);
     }
     return handle;
-}
-
-int32_t CloseHandle(intptr_t handle)
-{
-    int32_t error;
-    void *args[] = { &handle, &error };
-    return *(uint8_t *)invoke("System.IO.MonoIO:Close(intptr,System.IO.MonoIOError&)", args);
 }
